@@ -791,7 +791,7 @@ Public Class Producto
             'IMAGEN
             If Not direccionImagen = "" Then
                 Me.file = New FileStream(direccionImagen, FileMode.Open)
-                ReDim Me.datos(Me.file.Length)
+                ReDim Me.datos(Me.file.Length - 1)
                 Me.file.Read(Me.datos, 0, Me.file.Length)
                 Me.sql = ""
                 Me.sql = "UPDATE PRODUCTOS SET IMAGEN = @IMAGEN WHERE CODPRODUCTO = " & codigo & " "
