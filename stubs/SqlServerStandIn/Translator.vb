@@ -176,7 +176,7 @@ Public Class Translator
             Dim t = If(i < tokens.Count, tokens(i), Nothing)
             Dim ends = t Is Nothing OrElse (depth = 0 AndAlso (t.Text = "," OrElse t.IsWord("FROM", "WHERE", "ORDER", "GROUP", "UNION")))
             If ends Then
-                If item.Any(Function(x) x.Text = "*") Then Return Nothing
+                If item.Count > 0 AndAlso item.Last.Text = "*" AndAlso (item.Count = 1 OrElse item(item.Count - 2).Text = ".") Then Return Nothing
                 Dim n = item.Count
                 Dim isColumn = n > 0 AndAlso item.All(Function(x) x.Kind = "I"c OrElse x.Text = ".")
                 Dim hasAlias = n > 1 AndAlso item(n - 1).Kind = "I"c AndAlso Not item(n - 1).IsWord("END") AndAlso
