@@ -1,10 +1,9 @@
 ' Stand-in for SQL Server: listens for SqlClient on 127.0.0.1 and hands the work to PostgreSQL.
 ' Settings (environment): STANDIN_PORT (1433), STANDIN_POSTGRES (the PostgreSQL connection string).
-' "--load FILE..." runs T-SQL files (batches split on GO lines) through the same translation, then exits.
+' "--load FILE..." runs T-SQL files, each one batch, through the same translation, then exits.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports Npgsql
 
@@ -21,11 +20,9 @@ Module Program
                 db.Open()
                 Dim translator As New Translator(db)
                 For Each file In args.Skip(1)
-                    For Each batch In Regex.Split(IO.File.ReadAllText(file), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
-                        For Each failed In translator.Run(batch, New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)).Where(Function(r) r.Err IsNot Nothing)
-                            Console.Error.WriteLine(file & ": " & failed.Err)
-                            Return 1
-                        Next
+                    For Each failed In translator.Run(IO.File.ReadAllText(file), New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)).Where(Function(r) r.Err IsNot Nothing)
+                        Console.Error.WriteLine(file & ": " & failed.Err)
+                        Return 1
                     Next
                 Next
             End Using

@@ -169,7 +169,7 @@ Public Class TdsSession
                 b = r.ReadBytes(r.ReadByte)
                 If b.Length = 0 Then Return DBNull.Value
                 If type = &H68 Then Return b(0) <> 0
-                If type = &H6D Then Return If(b.Length = 4, BitConverter.ToSingle(b), BitConverter.ToDouble(b))
+                If type = &H6D Then Return BitConverter.ToDouble(b)
                 If type = &H6F Then Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3))
                 Select Case b.Length
                     Case 1 : Return CInt(b(0))
@@ -185,27 +185,24 @@ Public Class TdsSession
                 Dim m(11) As Byte
                 Array.Copy(b, 1, m, 0, Math.Min(12, b.Length - 1))
                 Return New Decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), b(0) = 0, scale)
-            Case &HE7, &HA7, &HA5, &HAD
+            Case &HE7, &HA5
                 Dim max = r.ReadUInt16
-                If type = &HE7 OrElse type = &HA7 Then r.ReadBytes(5)
+                If type = &HE7 Then r.ReadBytes(5)
                 If max = &HFFFF Then
                     b = ReadPlp(r)
                 Else
                     Dim n = r.ReadUInt16
                     b = If(n = &HFFFF, Nothing, r.ReadBytes(n))
                 End If
-            Case &H22, &H23, &H63
+            Case &H22
                 r.ReadInt32()
-                If type <> &H22 Then r.ReadBytes(5)
                 Dim n = r.ReadInt32
                 b = If(n = -1, Nothing, r.ReadBytes(n))
             Case Else
                 Throw New NotSupportedException("TDS type " & type)
         End Select
         If b Is Nothing Then Return DBNull.Value
-        If type = &HE7 OrElse type = &H63 Then Return Encoding.Unicode.GetString(b)
-        If type = &HA7 OrElse type = &H23 Then Return Encoding.Latin1.GetString(b)
-        Return b
+        Return If(type = &HE7, Encoding.Unicode.GetString(b), b)
     End Function
 
     Private Shared Function ReadPlp(r As BinaryReader) As Byte()

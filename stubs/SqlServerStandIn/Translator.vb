@@ -60,9 +60,9 @@ Public Class Translator
                 Dim e = sql.IndexOf("]"c, i)
                 list.Add(New Token("I"c, sql.Substring(i + 1, e - i - 1)))
                 i = e + 1
-            ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c OrElse c = "@"c Then
+            ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "@"c Then
                 i += 1
-                While i < sql.Length AndAlso (Char.IsLetterOrDigit(sql(i)) OrElse "_#$@".Contains(sql(i))) : i += 1 : End While
+                While i < sql.Length AndAlso (Char.IsLetterOrDigit(sql(i)) OrElse "_$@".Contains(sql(i))) : i += 1 : End While
                 list.Add(New Token(If(c = "@"c, "V"c, "I"c), sql.Substring(start, i - start)))
             ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < sql.Length AndAlso Char.IsDigit(sql(i + 1))) Then
                 While i < sql.Length AndAlso (Char.IsDigit(sql(i)) OrElse sql(i) = "."c) : i += 1 : End While
@@ -152,12 +152,9 @@ Public Class Translator
                 Dim style = If(args.Count > 2, ToPostgres(args(2)).Trim, "")
                 Select Case style
                     Case "103" : sb.Append("TO_CHAR(" & value & ", 'DD/MM/YYYY') ")
-                    Case "120" : sb.Append("TO_CHAR(" & value & ", 'YYYY-MM-DD HH24:MI:SS') ")
                     Case Else : sb.Append("CAST(" & value & " AS " & ToPostgres(args(0)) & ") ")
                 End Select
                 i = last
-            ElseIf t.IsWord("NVARCHAR") Then
-                sb.Append("VARCHAR ")
             Else
                 sb.Append(t.Text).Append(" "c)
             End If
