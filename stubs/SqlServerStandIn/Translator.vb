@@ -190,9 +190,9 @@ Public Class Translator
         Return result
     End Function
 
-    Private Function Command(sql As String, vars As Dictionary(Of String, Object)) As NpgsqlCommand
+    Private Function Command(sql As String, statement As List(Of Token), vars As Dictionary(Of String, Object)) As NpgsqlCommand
         Dim cmd As New NpgsqlCommand(sql, Db) With {.CommandTimeout = 0}
-        For Each t In Tokenize(sql).Where(Function(x) x.Kind = "V"c).Select(Function(x) x.Text).Distinct
+        For Each t In statement.Where(Function(x) x.Kind = "V"c).Select(Function(x) x.Text).Distinct
             If Not vars.ContainsKey(t) OrElse cmd.Parameters.Contains(t) Then Continue For
             Dim value = If(vars(t), DBNull.Value)
             If TypeOf value Is String OrElse value Is DBNull.Value Then
@@ -232,7 +232,7 @@ Public Class Translator
                 If statement(0).IsWord("SET") AndAlso statement(1).Kind = "V"c Then
                     Dim expr = ToPostgres(statement.GetRange(3, statement.Count - 3))
                     If types.ContainsKey(statement(1).Text) Then expr = "CAST((" & expr & ") AS " & types(statement(1).Text) & ")"
-                    Using cmd = Command("SELECT " & expr, vars)
+                    Using cmd = Command("SELECT " & expr, statement, vars)
                         vars(statement(1).Text) = cmd.ExecuteScalar
                     End Using
                 Else
@@ -254,7 +254,7 @@ Public Class Translator
             spelled(t.Text.ToLowerInvariant) = t.Text
         Next
         Dim namedColumns = Named(statement)
-        Using cmd = Command(ToPostgres(statement), vars), reader = cmd.ExecuteReader
+        Using cmd = Command(ToPostgres(statement), statement, vars), reader = cmd.ExecuteReader
             If reader.FieldCount = 0 Then
                 r.Count = reader.RecordsAffected
                 Return r
