@@ -194,15 +194,16 @@ Public Class TdsSession
                     Dim n = r.ReadUInt16
                     b = If(n = &HFFFF, Nothing, r.ReadBytes(n))
                 End If
-            Case &H22
+            Case &H22, &H63
                 r.ReadInt32()
+                If type = &H63 Then r.ReadBytes(5)
                 Dim n = r.ReadInt32
                 b = If(n = -1, Nothing, r.ReadBytes(n))
             Case Else
                 Throw New NotSupportedException("TDS type " & type)
         End Select
         If b Is Nothing Then Return DBNull.Value
-        Return If(type = &HE7, Encoding.Unicode.GetString(b), b)
+        Return If(type = &HE7 OrElse type = &H63, Encoding.Unicode.GetString(b), b)
     End Function
 
     Private Shared Function ReadPlp(r As BinaryReader) As Byte()
