@@ -897,7 +897,7 @@ Public Class Producto
         Dim dt_resul_Pr As New DataTable
 
         Me.sql = "SELECT P.CODPRODUCTO, RTRIM(P.DESPRODUCTO) AS DESPRODUCTO, RTRIM(P.CODIGOBARRA) AS CODIGOBARRA, " & _
-                                        "/* dbo.fnCostosPromedio(" & empCodigo & ",CAST('" & HastaFecha & "' AS DATETIME),P.CODPRODUCTO, 5) AS COSTOPPRECALCULADO, */ " & _
+                                        "/* dbo.fnCostosPromedio(" & empCodigo & ",CAST(@HASTAFECHA AS DATETIME),P.CODPRODUCTO, 5) AS COSTOPPRECALCULADO, */ " & _
                                           "RTRIM(S.NUMSUCURSAL) AS NUMSUCURSAL, RTRIM(S.DESSUCURSAL) AS DESSUCURSAL, PS.CODSUCURSAL, " & _
                                         " ISNULL(RTRIM(PL.NUMPLANCUENTA), '0') AS NUMPLANCUENTA, ISNULL(RTRIM(PL.DESPLANCUENTA), 'CUENTA NO ASIGNADA') AS DESPLANCUENTA, " & _
                                         " (ISNULL((SELECT MAX(CD.COSTOPROMEDIO * C.COTIZACION1) " & _
@@ -906,7 +906,7 @@ Public Class Producto
                                             " AND CD.CODPRODUCTO = P.CODPRODUCTO " & _
                                              " AND CD.CODCOMPRA = (SELECT MAX(CDE.CODCOMPRA) FROM COMPRASDETALLE CDE, COMPRAS CO " & _
                                                " WHERE CDE.CODCOMPRA = CO.CODCOMPRA " & _
-                                               "  AND CO.FECHACOMPRA <= CAST( '" & HastaFecha & "'  AS DATETIME ) " & _
+                                               "  AND CO.FECHACOMPRA <= CAST(@HASTAFECHA AS DATETIME) " & _
                                                  " AND CDE.CODPRODUCTO = P.CODPRODUCTO))," & _
                                         "(ISNULL((SELECT MAX(CASE WHEN PP.COSTOPP = 0 THEN PP.ULTIMOCOSTO " & _
                                             " WHEN PP.COSTOPP IS NULL THEN PP.ULTIMOCOSTO " & _
@@ -932,7 +932,7 @@ Public Class Producto
                                                                             "FROM COTIZACION C " & _
                                                                             "WHERE C.CODEMPRESA = " & empCodigo & " " & _
                                                                                 "AND C.CODMONEDA = P.CODMONEDA " & _
-                                                                                "AND C.FECHAMOVIMIENTO <= CAST('" & HastaFecha & "' AS DATETIME))" & _
+                                                                                "AND C.FECHAMOVIMIENTO <= CAST(@HASTAFECHA AS DATETIME))" & _
                                                                                 "AND C.CODEMPRESA =  " & empCodigo & " " & _
                                                                                 "AND C.CODMONEDA = P.CODMONEDA), 0) AS COTIZACION, " & _
                                            "RTRIM(F.DESFAMILIA) AS DESFAMILIA, RTRIM(L.NUMLINEA) AS NUMLINEA, RTRIM(L.DESLINEA)AS DESLINEA, RTRIM(R.NUMRUBRO) AS NUMRUBRO, RTRIM(R.DESRUBRO) AS DESRUBRO, P.CODMONEDA, " & _
@@ -952,7 +952,7 @@ Public Class Producto
                                                                 "WHERE C.CODSUCURSAL = PS.CODSUCURSAL " & _
                                                                     "AND CD.CODPRODUCTO = PS.CODPRODUCTO " & _
                                                                     "AND C.FECHACOMPRA >= PS.ULTIMOINVENTARIO " & _
-                                                                    "AND C.FECHACOMPRA <= CAST('" & HastaFecha & "' AS DATETIME) " & _
+                                                                    "AND C.FECHACOMPRA <= CAST(@HASTAFECHA AS DATETIME) " & _
                                                                     "AND C.ESTADO IS NULL ) , 0) AS COMPRA, " & _
                                            "ISNULL((SELECT SUM(VD.CANTIDADVENTA) " & _
                                                     "FROM VENTAS V " & _
@@ -962,7 +962,7 @@ Public Class Producto
                                                                  "AND VD.CODSUCURSAL = PS.CODSUCURSAL " & _
                                                                  "AND VD.CODPRODUCTO = PS.CODPRODUCTO " & _
                                                                  "AND V.FECHAVENTA >= PS.ULTIMOINVENTARIO " & _
-                                                                 "AND V.FECHAVENTA <= CAST('" & HastaFecha & "' AS DATETIME)) , 0)  AS VENTA, " & _
+                                                                 "AND V.FECHAVENTA <= CAST(@HASTAFECHA AS DATETIME)) , 0)  AS VENTA, " & _
                                            "ISNULL((SELECT SUM(DSA.CANTIDAD) " & _
                                             "FROM SERVICIOANTELL SA " & _
                                                 "INNER JOIN DETALLESERVICIO DSA " & _
@@ -970,7 +970,7 @@ Public Class Producto
                                                         "WHERE SA.CODSUCURSAL = PS.CODSUCURSAL " & _
                                                             "AND DSA.CODPRODUCTO = PS.CODPRODUCTO " & _
                                                             "AND SA.FECHASERVICIO >= PS.ULTIMOINVENTARIO " & _
-                                                            "AND SA.FECHASERVICIO <= CAST('" & HastaFecha & "' AS DATETIME)) , 0) AS SERVICIO, " & _
+                                                            "AND SA.FECHASERVICIO <= CAST(@HASTAFECHA AS DATETIME)) , 0) AS SERVICIO, " & _
                                             "ISNULL((SELECT SUM(DSA.CANTIDAD) " & _
                                             "FROM SERVICIOANTELL SA " & _
                                                 "INNER JOIN MATERIALADICIONAL DSA " & _
@@ -978,7 +978,7 @@ Public Class Producto
                                                         "WHERE SA.CODSUCURSAL = PS.CODSUCURSAL " & _
                                                             "AND DSA.CODPRODUCTO = PS.CODPRODUCTO " & _
                                                             "AND SA.FECHASERVICIO >= PS.ULTIMOINVENTARIO " & _
-                                                            "AND SA.FECHASERVICIO <= CAST('" & HastaFecha & "' AS DATETIME)) , 0) AS SERVICIOMATERIAL, " & _
+                                                            "AND SA.FECHASERVICIO <= CAST(@HASTAFECHA AS DATETIME)) , 0) AS SERVICIOMATERIAL, " & _
                                            "ISNULL((SELECT SUM(AD.CANTIDADAJUSTE) " & _
                                                     "FROM AJUSTE A " & _
                                                         "INNER JOIN AJUSTEDETALLE AD " & _
@@ -987,7 +987,7 @@ Public Class Producto
                                                                     "AND A.CODSUCURSAL = PS.CODSUCURSAL " & _
                                                                     "AND AD.CODPRODUCTO = PS.CODPRODUCTO " & _
                                                                     "AND A.FECHAAJUSTE >= PS.ULTIMOINVENTARIO " & _
-                                                                    "AND A.FECHAAJUSTE <= CAST('" & HastaFecha & "' AS DATETIME) ) , 0) AS AJUSTEMAS, " & _
+                                                                    "AND A.FECHAAJUSTE <= CAST(@HASTAFECHA AS DATETIME) ) , 0) AS AJUSTEMAS, " & _
                                            "ISNULL((SELECT SUM(AD.CANTIDADAJUSTE) " & _
                                                     "FROM AJUSTE A " & _
                                                         "INNER JOIN AJUSTEDETALLE AD " & _
@@ -996,7 +996,7 @@ Public Class Producto
                                                                     "AND A.CODSUCURSAL = PS.CODSUCURSAL " & _
                                                                     "AND AD.CODPRODUCTO = PS.CODPRODUCTO " & _
                                                                     "AND A.FECHAAJUSTE >= PS.ULTIMOINVENTARIO " & _
-                                                                    "AND A.FECHAAJUSTE <= CAST('" & HastaFecha & "' AS DATETIME) ) , 0)  AS AJUSTEMEN, " & _
+                                                                    "AND A.FECHAAJUSTE <= CAST(@HASTAFECHA AS DATETIME) ) , 0)  AS AJUSTEMEN, " & _
                                             "ISNULL((SELECT SUM(TD.CANTIDADTRANFERENCIA) " & _
                                                     "FROM TRANSFERENCIASDETALLE TD, TRANFERENCIA T " & _
                                                         "WHERE  T.CODEMPRESA = " & empCodigo & " " & _
@@ -1004,14 +1004,14 @@ Public Class Producto
                                                             "AND PS.CODSUCURSAL = T.CODSUCURSAL " & _
                                                             "AND TD.CODPRODUCTO = PS.CODPRODUCTO " & _
                                                             "AND T.FECHATRANSFERENCIA >= PS.ULTIMOINVENTARIO " & _
-                                                            "AND T.FECHATRANSFERENCIA <= CAST('" & HastaFecha & "' AS DATETIME)  AND T.ESTADO = 0 ) , 0) AS TRANSFESALIDA, " & _
+                                                            "AND T.FECHATRANSFERENCIA <= CAST(@HASTAFECHA AS DATETIME)  AND T.ESTADO = 0 ) , 0) AS TRANSFESALIDA, " & _
                                             "ISNULL((SELECT SUM(TD.CANTIDADTRANFERENCIA) " & _
                                                     "FROM TRANSFERENCIASDETALLE TD, TRANFERENCIA T " & _
                                                         "WHERE  T.CODEMPRESA = " & empCodigo & " " & _
                                                             "AND T.CODTRANSFERENCIA = TD.CODTRANSFERENCIA " & _
                                                             "AND PS.CODPRODUCTO = TD.CODPRODUCTO " & _
                                                             "AND PS.CODSUCURSAL = T.SUCURSALDESTINO " & _
-                                                            "AND T.FECHATRANSFERENCIA >= PS.ULTIMOINVENTARIO AND T.FECHATRANSFERENCIA <= CAST('" & HastaFecha & "' AS DATETIME)  AND T.ESTADO = 0) , 0) AS TRANSFEENTRADA, " & _
+                                                            "AND T.FECHATRANSFERENCIA >= PS.ULTIMOINVENTARIO AND T.FECHATRANSFERENCIA <= CAST(@HASTAFECHA AS DATETIME)  AND T.ESTADO = 0) , 0) AS TRANSFEENTRADA, " & _
                                             "ISNULL((SELECT SUM(DD.CANTIDADDEVUELTA) " & _
                                                     "FROM DEVOLUCIONDETALLE DD, DEVOLUCION D " & _
                                                         "WHERE D.CODEMPRESA = " & empCodigo & " " & _
@@ -1019,7 +1019,7 @@ Public Class Producto
                                                             "AND PS.CODPRODUCTO = DD.CODPRODUCTO " & _
                                                             "AND PS.CODSUCURSAL = D.CODSUCURSAL " & _
                                                             " AND D.FECHADEVOLUCION >= PS.ULTIMOINVENTARIO " & _
-                                                            "AND D.FECHADEVOLUCION <= CAST('" & HastaFecha & "' AS DATETIME) " & _
+                                                            "AND D.FECHADEVOLUCION <= CAST(@HASTAFECHA AS DATETIME) " & _
                                                             "  AND D.ESTADO = 0 ),0)AS DEVOLUCION, " & _
                                             "ISNULL((SELECT SUM(DD.CANTIDADDEVUELTA) " & _
                                                     "FROM DEVOLUCIONCOMPRADETALLE DD, DEVOLUCIONCOMPRA D " & _
@@ -1027,7 +1027,7 @@ Public Class Producto
                                                             "AND D.CODDEVOLUCION = DD.CODDEVOLUCION " & _
                                                             "AND PS.CODPRODUCTO = DD.CODPRODUCTO " & _
                                                             "AND PS.CODSUCURSAL = D.CODSUCURSAL " & _
-                                                            " AND D.FECHADEVOLUCION >= PS.ULTIMOINVENTARIO AND D.FECHADEVOLUCION <= CAST('" & HastaFecha & "' AS DATETIME) ),0)AS DEVOLUCIONCOMPRA, " & _
+                                                            " AND D.FECHADEVOLUCION >= PS.ULTIMOINVENTARIO AND D.FECHADEVOLUCION <= CAST(@HASTAFECHA AS DATETIME) ),0)AS DEVOLUCIONCOMPRA, " & _
                                             "ISNULL((SELECT SS.NUMSUCURSAL FROM SUCURSAL SS WHERE SS.CODSUCURSAL = S.CODSUCURSALPERTENECE), '') AS NUMSUCURSALPERTENECE, " & _
                                             "ISNULL((SELECT SS.DESSUCURSAL FROM SUCURSAL SS WHERE SS.CODSUCURSAL = S.CODSUCURSALPERTENECE), '') AS DESSUCURSALPERTENECE " & _
                                         " FROM PRODUCTOSUCURSAL PS INNER JOIN SUCURSAL S ON S.CODSUCURSAL = PS.CODSUCURSAL " & _
@@ -1056,6 +1056,7 @@ Public Class Producto
             Me.ser.Abrir(Me.sqlc)
             Me.cmd.Connection = Me.sqlc
             Me.cmd.CommandText = Me.sql
+            Me.cmd.Parameters.AddWithValue("@HASTAFECHA", HastaFecha)
 
             Me.cmd.CommandTimeout = 600000000
             Me.da = New SqlDataAdapter(Me.cmd)
@@ -1099,6 +1100,7 @@ Public Class Producto
         Catch ex As Exception
             Return False
         Finally
+            Me.cmd.Parameters.Clear()
             Me.ser.Cerrar(Me.sqlc)
         End Try
 
