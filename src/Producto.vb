@@ -568,7 +568,7 @@ Public Class Producto
             ") " &
             "VALUES (" &
             "1,0, " &
-            "@CODIGO, 1, 1, 1, 1," & co_codEmpresa & ", "
+            "@CODIGO, 1, 1, 1, 1, @COL_CODEMPRESA, "
 
             'IMPORTACION.. como me tiro error al convertir un string a int:  -> conversion de tipo character to int... hice esto:
             If numtalle = "NULL" Then
@@ -578,22 +578,38 @@ Public Class Producto
             End If
 
             Me.sql = Me.sql & _
-            "" & ta_codempresa & ", 1, 1, " & codMoneda & ", " & codEstadoProducto & ", " & cuentaMercaderia & ", " & cuentaVenta & ", " & cuentaCosto & ", " & codDescuento & ", " & codUsuario & _
+            "@TAL_CODEMPRESA, 1, 1, " & codMoneda & ", @CODESTADOPRODUCTO, @CUENTAMERCADERIA, @CUENTAVENTA, @CUENTACOSTO, " & codDescuento & ", " & codUsuario & _
             ", " & codEmpresa & ", '" & _
-            Replace(desProducto, "'", "''") & "', '" & Replace(codigoBarra, "'", "''") & "', " & costoAnterior & ", " & stockMinimo & ", " & stockMaximo & ", '" & Replace(fechaIngreso, "'", "''") & "', '" & Replace(codigoOriginal, "'", "''") & "', " & productoActivo & ", " & _
-            ultimoCosto & ", " & porcenComi & _
-            ", GETDATE(), 1, " & ordenListaPrecio & ", " & costoPromedio & ", 1, 1, 1, 1, 1, 1, 1, 1, " & embalajeestadistico & ", " & unidadestadistica & ", " & volumen.Replace(",", ".") & ", " & peso.Replace(",", ".") & " " & _
+            Replace(desProducto, "'", "''") & "', '" & Replace(codigoBarra, "'", "''") & "', @COSTOANTERIOR, @STOCKMINIMO, @STOCKMAXIMO, '" & Replace(fechaIngreso, "'", "''") & "', '" & Replace(codigoOriginal, "'", "''") & "', " & productoActivo & ", " & _
+            "@ULTIMOCOSTO, @PORCENCOMI" & _
+            ", GETDATE(), 1, @ORDPRE, " & costoPromedio & ", 1, 1, 1, 1, 1, 1, 1, 1, @EMBALAJEESTADISTICO, @UNIDADESTADISTICA, @PESOMINIMO, @PESOMAXIMO " & _
             " )"
 
 
             Me.sql = Me.sql & "SELECT @CODIGO AS CODIGO "
 
-            'grabar txt..
-            FileSystem.FileOpen(1, "C:\LOCO.TXT", OpenMode.Output, OpenAccess.Write)
-            FileSystem.WriteLine(1, Me.sql)
+            'LOS VALORES QUE LLEGAN COMO TEXTO VAN COMO PARAMETROS DEL INSERT Y DE CADA UPDATE ("NULL" ES NULL)
+            For Each parametro In {("@COL_CODEMPRESA", co_codEmpresa), ("@TAL_CODEMPRESA", ta_codempresa), ("@CODESTADOPRODUCTO", codEstadoProducto),
+                                   ("@CUENTAMERCADERIA", cuentaMercaderia), ("@CUENTAVENTA", cuentaVenta), ("@CUENTACOSTO", cuentaCosto),
+                                   ("@COSTOANTERIOR", costoAnterior), ("@STOCKMINIMO", stockMinimo), ("@STOCKMAXIMO", stockMaximo),
+                                   ("@ULTIMOCOSTO", ultimoCosto), ("@PORCENCOMI", porcenComi), ("@ORDPRE", ordenListaPrecio),
+                                   ("@EMBALAJEESTADISTICO", embalajeestadistico), ("@UNIDADESTADISTICA", unidadestadistica),
+                                   ("@PESOMINIMO", volumen.Replace(",", ".")), ("@PESOMAXIMO", peso.Replace(",", ".")),
+                                   ("@CODFAMILIA", codFamilia), ("@CODMARCA", marca), ("@CODLINEA", codLinea), ("@CODRUBRO", codRubro),
+                                   ("@CODPROVEEDOR", codProveedor), ("@NUMCOLOR", numColor), ("@CODEMBALAJE", embalaje),
+                                   ("@CODATRIBUTO1PRO", atributo1), ("@CODATRIBUTO2PRO", atributo2), ("@CODCATEGORIA", categoria),
+                                   ("@CODSUBCATEGORIA", subcategoria), ("@CODSEGMENTO", segmento)}
+                Me.cmd.Parameters.AddWithValue(parametro.Item1, If(parametro.Item2 = "NULL", CObj(DBNull.Value), parametro.Item2))
+            Next
 
-
-            FileSystem.FileClose(1)
+            'grabar txt.. (solo un rastro: si no se puede grabar, el producto se inserta igual)
+            Try
+                FileSystem.FileOpen(1, "C:\LOCO.TXT", OpenMode.Output, OpenAccess.Write)
+                FileSystem.WriteLine(1, Me.sql)
+            Catch ex As Exception
+            Finally
+                FileSystem.FileClose(1)
+            End Try
 
             error_existente = False
             error_grave = False
@@ -615,7 +631,7 @@ Public Class Producto
             If Not error_existente Then
 
                 'ASIGNANDO FAMILIA
-                Me.sql = "UPDATE PRODUCTOS SET CODFAMILIA = " & codFamilia & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODFAMILIA = @CODFAMILIA WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader
@@ -626,7 +642,7 @@ Public Class Producto
                 End Try
 
                 'ASIGNANDO MARCA
-                Me.sql = "UPDATE PRODUCTOS SET CODMARCA = " & marca & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODMARCA = @CODMARCA WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader
@@ -638,7 +654,7 @@ Public Class Producto
 
 
                 'ASIGNANDO LINEA
-                Me.sql = "UPDATE PRODUCTOS SET CODLINEA = " & codLinea & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODLINEA = @CODLINEA WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader
@@ -649,7 +665,7 @@ Public Class Producto
                 End Try
 
                 'ASIGNANDO RUBRO
-                Me.sql = "UPDATE PRODUCTOS SET CODRUBRO = " & codRubro & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODRUBRO = @CODRUBRO WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader
@@ -660,7 +676,7 @@ Public Class Producto
                 End Try
 
                 'ASIGNANDO PROVEEDOR
-                Me.sql = "UPDATE PRODUCTOS SET CODPROVEEDOR = " & codProveedor & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODPROVEEDOR = @CODPROVEEDOR WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader
@@ -670,8 +686,8 @@ Public Class Producto
                     error_grave = True
                 End Try
 
-                'ASIGNANDO PAIS
-                Me.sql = "UPDATE PRODUCTOS SET NUMCOLOR = " & numColor & " WHERE CODPRODUCTO = " & codigo & " "
+                'ASIGNANDO PAIS (UN NUMERO, COMO ANTES: EN BLANCO NO SE ASIGNA)
+                Me.sql = "UPDATE PRODUCTOS SET NUMCOLOR = CAST(@NUMCOLOR AS NUMERIC(18)) WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader
@@ -693,7 +709,7 @@ Public Class Producto
                 End Try
 
                 'ASIGNANDO EMBALAJE
-                Me.sql = "UPDATE PRODUCTOS SET CODEMBALAJE = " & embalaje & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODEMBALAJE = @CODEMBALAJE WHERE CODPRODUCTO = " & codigo & " "
 
                 Try
                     Me.cmd.CommandText = Me.sql
@@ -716,7 +732,7 @@ Public Class Producto
                 End Try
 
                 'ASIGNANDO ATRIBUTO 1
-                Me.sql = "UPDATE PRODUCTOS SET CODATRIBUTO1PRO = " & atributo1 & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODATRIBUTO1PRO = @CODATRIBUTO1PRO WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader
@@ -727,7 +743,7 @@ Public Class Producto
                 End Try
 
                 'ASIGNANDO Atributo2
-                Me.sql = "UPDATE PRODUCTOS SET CODATRIBUTO2PRO = " & atributo2 & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODATRIBUTO2PRO = @CODATRIBUTO2PRO WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader
@@ -738,7 +754,7 @@ Public Class Producto
                 End Try
 
                 'ASIGNANDO CATEGORIA
-                Me.sql = "UPDATE PRODUCTOS SET CODCATEGORIA = " & categoria & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODCATEGORIA = @CODCATEGORIA WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader
@@ -749,7 +765,7 @@ Public Class Producto
                 End Try
 
                 'ASIGNANDO SUBCATEGORIA
-                Me.sql = "UPDATE PRODUCTOS SET CODSUBCATEGORIA = " & subcategoria & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODSUBCATEGORIA = @CODSUBCATEGORIA WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader
@@ -760,7 +776,7 @@ Public Class Producto
                 End Try
 
                 'ASIGNANDO SEGMENTO
-                Me.sql = "UPDATE PRODUCTOS SET CODSEGMENTO = " & segmento & " WHERE CODPRODUCTO = " & codigo & " "
+                Me.sql = "UPDATE PRODUCTOS SET CODSEGMENTO = @CODSEGMENTO WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
                     Me.dr = Me.cmd.ExecuteReader

@@ -93,7 +93,13 @@ Public Class ProductoTests
         Valor("INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA) VALUES (7, 2) INSERT INTO PROVEEDOR VALUES (2, 1, 'P002', 'PEREZ', 'LUIS')")
         Dim imagen = Path.GetTempFileName
         File.WriteAllBytes(imagen, {1, 2, 3})
-        Assert.True(Registrar("2", imagen:=imagen))
+        File.Delete("C:\LOCO.TXT")
+        Directory.CreateDirectory("C:\LOCO.TXT") ' el rastro no se puede grabar: el producto se registra igual
+        Try
+            Assert.True(Registrar("2", imagen:=imagen))
+        Finally
+            Directory.Delete("C:\LOCO.TXT")
+        End Try
         Dim fila = Tabla("SELECT CODFAMILIA, CODLINEA, CODRUBRO, NUMCOLOR, CODIVA, CODMEDIDA, CODPROVEEDOR, CODCATEGORIA, CODSUBCATEGORIA, CODMARCA, " &
                          "CODEMBALAJE, CODATRIBUTO1PRO, CODATRIBUTO2PRO, CODSEGMENTO FROM PRODUCTOS WHERE CODPRODUCTO = 8").Rows(0)
         Assert.All(fila.ItemArray, Sub(v) Assert.Equal("2", v.ToString))
