@@ -1102,7 +1102,6 @@ Public Class Producto
                 Me.cmd.ExecuteNonQuery()
 
                 cantidad = cant_total
-                cantidad = cantidad.Replace(".", "")
                 cantidad = cantidad.Replace(",", ".")
 
                 Me.sql = ""

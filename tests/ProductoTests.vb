@@ -128,9 +128,13 @@ Public Class ProductoTests
         Dim actualizar = Function(condiciones As String) producto.ActualizarCostoStock("10/12/2026", "", "", "", "", "", "", "", "", "", "", "", "", 1, 2, False, False, 1,
                                                                                          "", "", "", condiciones, "", "", False, True, 1, 1)
         Assert.False(actualizar(" AND P.NOHAY = 1"))
+        Dim stock = Function() Tabla("SELECT CODSUCURSAL, CANTIDAD FROM PRODUCTOSUCURSAL ORDER BY CODSUCURSAL").Rows.Cast(Of DataRow).Select(Function(r) r(0) & " " & CDec(r(1)).ToString("0.##", CultureInfo.InvariantCulture))
         Assert.True(actualizar(""))
         Assert.Equal(12.35D, CDec(Valor("SELECT COSTOPP FROM PRODUCTOS")))
-        Assert.Equal({"1 16,5", "2 -1"}, Tabla("SELECT CODSUCURSAL, CANTIDAD FROM PRODUCTOSUCURSAL ORDER BY CODSUCURSAL").Rows.Cast(Of DataRow).Select(Function(r) r(0) & " " & CDec(r(1)).ToString("0.##")))
+        Assert.Equal({"1 16.5", "2 -1"}, stock())
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US") ' con punto decimal, el mismo stock
+        Assert.True(actualizar(""))
+        Assert.Equal({"1 16.5", "2 -1"}, stock())
     End Sub
 
     <Fact>
