@@ -55,7 +55,7 @@ Public Class Producto
             Me.da = New SqlDataAdapter(Me.cmd)
             Me.da.Fill(dtCodigo)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
         Finally
             Me.ser.Cerrar(Me.sqlc)
         End Try
@@ -852,6 +852,7 @@ Public Class Producto
             MsgBox(ex.ToString)
             Return False
         Finally
+            If Not Me.file Is Nothing Then Me.file.Close()
             Me.cmd.Parameters.Clear()
             Me.ser.Cerrar(Me.sqlc)
         End Try
@@ -1152,11 +1153,12 @@ Public Class Producto
             Me.da = New SqlDataAdapter(Me.sql, Me.cnn)
             Me.ds = New DataSet
             Me.da.Fill(Me.ds)
-            Me.ser.Cerrar(Me.cnn)
-            Return Me.ds
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
+            Me.ser.Cerrar(Me.cnn)
         End Try
+        Return Me.ds
     End Function
 
 End Class
