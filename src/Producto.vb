@@ -1084,8 +1084,8 @@ Public Class Producto
                 cantidadstk = dt_resul_Pr.Rows.Item(i)("CANTIDADSTK")
                 stockreal = dt_resul_Pr.Rows.Item(i)("CANTIDADSTK") 'para el update de stockactual
                 cant_com = dt_resul_Pr.Rows.Item(i)("COMPRA")
-                cant_aju_men = dt_resul_Pr.Rows.Item(i)("AJUSTEMAS")
-                cant_aju_mas = dt_resul_Pr.Rows.Item(i)("AJUSTEMEN")
+                cant_aju_mas = dt_resul_Pr.Rows.Item(i)("AJUSTEMAS")
+                cant_aju_men = dt_resul_Pr.Rows.Item(i)("AJUSTEMEN")
                 cant_ven = dt_resul_Pr.Rows.Item(i)("VENTA")
                 cant_trans_sali = dt_resul_Pr.Rows.Item(i)("TRANSFESALIDA")
                 cant_trans_entra = dt_resul_Pr.Rows.Item(i)("TRANSFEENTRADA")
