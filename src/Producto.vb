@@ -278,7 +278,6 @@ Public Class Producto
         Me.cnn = Me.ser.Abrir
         Me.da = New SqlDataAdapter
         Me.ds = New DataSet
-        Dim date1 As String = Now.ToShortDateString
         Me.sql = ""
         Me.sql = "SELECT " & _
         "P.CODPRODUCTO AS CODPRODUCTO, " & _
@@ -889,7 +888,6 @@ Public Class Producto
                                         ByVal recalcular As Boolean, ByVal grupo As Byte, ByVal empCodigo As Long) As Boolean
 
         Dim codigobarra As String
-        Dim dt_existencia As New DataTable
         Dim cant_com As Decimal
         Dim cant_aju_mas As Decimal
         Dim cant_aju_men As Decimal
@@ -901,10 +899,6 @@ Public Class Producto
         Dim cant_ser As Decimal
         Dim cant_serMaterial As Decimal
         Dim stockreal As Decimal
-        Dim cant_sucu1 As Decimal
-        Dim cant_sucu1_st As Decimal
-        Dim cant_sucu2 As Decimal
-        Dim cant_sucu2_st As Decimal
         Dim costopp As Decimal
         Dim cantidadstk As Decimal
         Dim cantidad As String
