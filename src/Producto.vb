@@ -33,7 +33,6 @@ Public Class Producto
     Public Function DsRecorrerCodigo(ByVal codigo As Long, ByVal filtro As Byte, ByVal codigo_Filtro As Long) As DataTable
         Me.dtCodigo.Rows.Clear()
         Me.ser.Abrir(Me.sqlc)
-        Me.da = New SqlDataAdapter
         Me.sql = ""
         Select Case filtro
             Case 0
@@ -274,9 +273,7 @@ Public Class Producto
                                             ByVal codigo_empresa As Long,
                                             ByVal candecimales As Integer,
                                             ByVal CodSucursal As Long) As DataSet
-        Me.cnn = New SqlConnection
         Me.cnn = Me.ser.Abrir
-        Me.da = New SqlDataAdapter
         Me.ds = New DataSet
         Me.sql = ""
         Me.sql = "SELECT " & _
@@ -338,7 +335,6 @@ Public Class Producto
         " WHERE P.CODPRODUCTO = " & codigo_de_busqueda & ""
         Try
             Me.da = New SqlDataAdapter(Me.sql, Me.cnn)
-            Me.ds = New DataSet
             Me.da.Fill(Me.ds)
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -1135,9 +1131,7 @@ Public Class Producto
     End Function
 
     Function existenciasVencimientos(ByVal codproducto As String, ByVal codsucursal As Long) As DataSet
-        Me.cnn = New SqlConnection
         Me.cnn = Me.ser.Abrir
-        Me.da = New SqlDataAdapter
         Me.ds = New DataSet
         Me.sql = ""
         Me.sql = "SELECT CONVERT(VARCHAR(10), FECHAVCTO, 103) AS FECHAVCTO, LOTE AS LOTE, CANTIDAD AS CANTIDAD " & vbCrLf & _
@@ -1145,7 +1139,6 @@ Public Class Producto
                  " WHERE CODPRODUCTO = " & Val(codproducto) & " AND CODSUCURSAL = " & codsucursal
         Try
             Me.da = New SqlDataAdapter(Me.sql, Me.cnn)
-            Me.ds = New DataSet
             Me.da.Fill(Me.ds)
         Catch ex As Exception
             MsgBox(ex.ToString)
