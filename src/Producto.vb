@@ -681,7 +681,7 @@ Public Class Producto
                     error_grave = True
                 End Try
 
-                'ASIGNANDO PAIS (UN NUMERO, COMO ANTES: EN BLANCO NO SE ASIGNA)
+                'ASIGNANDO PAIS (UN NUMERO: EN BLANCO NO SE ASIGNA)
                 Me.sql = "UPDATE PRODUCTOS SET NUMCOLOR = CAST(@NUMCOLOR AS NUMERIC(18)) WHERE CODPRODUCTO = " & codigo & " "
                 Try
                     Me.cmd.CommandText = Me.sql
